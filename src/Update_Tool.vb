@@ -85,7 +85,7 @@ Public Class Update_Tool
     Public ImageList As String() = {}
     Public PrinterList As String() = {}
     '檢查離線 Cloud Server檔案庫
-    Public Const CloudIP As String = "203.0.113.254"
+    Public Shared ReadOnly CloudIP As String = If(Environment.GetEnvironmentVariable("ALVEVIO_CLOUD_IP"), "203.0.113.254")
     Public Const _CheckURL As String = "http://upgrade.example/index.html"
     Public Const _CheckTimeout As Integer = 2048
     Public _CheckTime As Date = Now
