@@ -5,6 +5,11 @@
 Public Class Upgrade_Info
     Inherits Upgrade_AlveVio_Biz
 
+    ''' <summary>
+    ''' 保存更新畫面的表單, 更新 Upgrade.exe 時由 CheckUpgrade 關閉
+    ''' </summary>
+    ''' <param name="oForm"></param>
+    ''' <remarks></remarks>
     Public Sub New(ByVal oForm As Form)
         _Form = oForm
     End Sub

@@ -14,7 +14,7 @@ Public Module UpdateServer
         Thread.Sleep(Timeout.Infinite)
     End Sub
 
-    ''' <summary>Starts serving the release folder; Stop the listener to end.</summary>
+    ''' <summary>Starts serving the release folder; Close the listener to end.</summary>
     Public Function Start(ByVal releaseFolder As String) As HttpListener
         Dim listener As New HttpListener()
         listener.Prefixes.Add("http://+:80/")
