@@ -38,7 +38,14 @@ Public Class Upgrade_AlveVio_Biz
     ''' <remarks></remarks>
     Public Sub UpgradeAllFiles(ByVal UpgradeVersion As String)
         While System.Diagnostics.Process.GetProcessesByName("AlveVio.AP").Length > 0
-            System.Diagnostics.Process.GetProcessesByName("AlveVio.AP")(0).Kill()
+            Try
+                With System.Diagnostics.Process.GetProcessesByName("AlveVio.AP")(0)
+                    .Kill()
+                    .WaitForExit()
+                End With
+            Catch ex As Exception When TypeOf ex Is IndexOutOfRangeException OrElse TypeOf ex Is InvalidOperationException
+                '程式在查詢與結束之間已自行關閉, 由迴圈重新確認
+            End Try
             Thread.Sleep(100)
         End While
         DownloadImages()
