@@ -182,7 +182,7 @@ Public Class Update_Tool
         End Get
         Set(ByVal value As String)
             If Regex.IsMatch(value, IP) Then
-                _LocalIP = value
+                _LocalIP = Regex.Match(value, IP).Value
             End If
         End Set
     End Property
