@@ -299,8 +299,9 @@ Public Class Update_Tool
     Public Function DownloadFile(ByVal Source As String, ByVal Destination As String) As Boolean
         Try
             If Alive() Then
-                If My.Computer.FileSystem.FileExists(Destination) Then My.Computer.FileSystem.DeleteFile(Destination)
-                My.Computer.Network.DownloadFile(Source, Destination)
+                If My.Computer.FileSystem.FileExists(Destination + ".download") Then My.Computer.FileSystem.DeleteFile(Destination + ".download")
+                My.Computer.Network.DownloadFile(Source, Destination + ".download")
+                My.Computer.FileSystem.MoveFile(Destination + ".download", Destination, True)
                 Return True
             End If
         Catch
