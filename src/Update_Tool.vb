@@ -336,8 +336,7 @@ Public Class Update_Tool
     Public Function UpgradeFile(ByVal UpgradeVersion As String, ByVal FileName As String) As Boolean
         If DownloadFile(UpdatePOS + UpgradeVersion + "/" + FileName, PatchPath + FileName) Then
             CopyFile(AlveVioPath + FileName, BackupPath + FileName)
-            CopyFile(PatchPath + FileName, AlveVioPath + FileName)
-            Return True
+            Return CopyFile(PatchPath + FileName, AlveVioPath + FileName)
         End If
         Return False
     End Function
