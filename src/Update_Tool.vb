@@ -405,8 +405,7 @@ Public Class Update_Tool
         Try
             ShortCut = Environment.ExpandEnvironmentVariables(ShortCut)
             If Not My.Computer.FileSystem.FileExists(ShortCut) Then IO.File.Create(ShortCut).Close()
-            Dim g As System.Guid = New Guid("13709620-C279-11CE-A49E-444553540000")
-            Dim objShell As Shell32.Shell = CType(Activator.CreateInstance(Type.GetTypeFromCLSID(g)), Shell32.Shell)
+            Dim objShell As Shell32.Shell = CType(Activator.CreateInstance(Type.GetTypeFromCLSID(New Guid("13709620-C279-11CE-A49E-444553540000"))), Shell32.Shell)
             linkObj = CType(objShell.NameSpace(My.Computer.FileSystem.GetParentPath(ShortCut)).ParseName(My.Computer.FileSystem.GetName(ShortCut)).GetLink, Shell32.ShellLinkObject)
 
             With linkObj
